@@ -112,9 +112,9 @@ Public Class WNET
         Dim NR As NETRESOURCE
         Dim NR_Ptr As IntPtr
         Dim BufPtr As System.IntPtr
-        Dim Ptr As Integer
+        Dim Ptr As Long
         Try
-            Res1 = CType(WNetOpenEnum(RESOURCE_SCOPE.GLOBALNET, RESOURCE_TYPE.DISK Or RESOURCE_TYPE.PRINT, RESOURCE_USAGE.ALL, DirectCast(o, NETRESOURCE), hEnum), NERR)
+            Res1 = CType(WNetOpenEnum(RESOURCE_SCOPE.GLOBALNET, RESOURCE_TYPE.DISK Or RESOURCE_TYPE.PRINT, RESOURCE_USAGE.ALL, CType(o, NETRESOURCE), hEnum), NERR)
             If Res1 = NERR.Success Then
                 BufLen = &H4000 'Bigger doesn't work.
                 BufPtr = Marshal.AllocHGlobal(BufLen)
@@ -128,10 +128,9 @@ Public Class WNET
                     ' Any code other than Success ends the loop, including the one that marks the
                     ' end of the enumeration.
                     If (Res2 <> NERR.Success) Or (cEntries < 1) Then Exit Do
-                    Ptr = BufPtr.ToInt32
-                    ' The buffer begins with cEntries records back to back. In a 32-bit process
-                    ' each record is 4 integers plus 4 pointers, 32 bytes, so the third record
-                    ' starts at offset 64.
+                    Ptr = BufPtr.ToInt64
+                    ' The buffer begins with cEntries records back to back, each 4 integers plus
+                    ' 4 pointers, Marshal.SizeOf(NR) bytes.
                     For Cnt = 0 To cEntries - 1
                         NR_Ptr = New IntPtr(Ptr)
                         NR = DirectCast(Marshal.PtrToStructure(NR_Ptr, GetType(NETRESOURCE)), NETRESOURCE)
@@ -163,7 +162,7 @@ Public Class WNET
         BufLen = &H4000
         Res = CType(WNetGetResourceParent(DirectCast(o, NETRESOURCE), BufPtr, BufLen), NERR)
         If Res = NERR.Success Then
-            Dim Ptr As Integer = BufPtr.ToInt32
+            Dim Ptr As Long = BufPtr.ToInt64
             Dim NR_Ptr As IntPtr = New IntPtr(Ptr)
             NR_Result = DirectCast(Marshal.PtrToStructure(NR_Ptr, GetType(NETRESOURCE)), NETRESOURCE)
         End If
