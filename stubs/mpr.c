@@ -70,7 +70,7 @@ static int find(Network *net, const char *name) {
 
 /* The provider that a resource lies under: the top of its chain of parents. */
 static const char *provider(Network *net, int i) {
-    for (int up = 0; *net->parent[i] && up < net->count; up++) {
+    while (*net->parent[i]) {
         int p = find(net, net->parent[i]);
         if (p < 0) break;
         i = p;
@@ -126,8 +126,7 @@ int WNetEnumResource(void *handle, int *count, void *buffer, int *size) {
         *size = need;
         return ERROR_MORE_DATA;
     }
-    put(buffer, n, remote, prov, *size);
-    *count = n;
+    *count = n; /* the last put that fitted left these n in the buffer */
     return 0;
 }
 
