@@ -103,7 +103,12 @@ Public Class Form1
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         If Not TreeView1.SelectedNode Is Nothing Then
-            MsgBox(WNET.GetParent(TreeView1.SelectedNode.Text, "Microsoft Windows-netværk"))
+            ' The root of the selected item's branch is its provider, named as this system names it.
+            Dim Provider As TreeNode = TreeView1.SelectedNode
+            Do Until Provider.Parent Is Nothing
+                Provider = Provider.Parent
+            Loop
+            MsgBox(WNET.GetParent(TreeView1.SelectedNode.Text, Provider.Text))
         End If
     End Sub
 End Class

@@ -96,5 +96,22 @@ Public Class FormTests
         Assert.Equal("\\ALPHA", WNET.GetParent("\\ALPHA\public", "Microsoft Windows-netværk"))
         Assert.Equal("WORKGROUP", WNET.GetParent("\\ALPHA", "Microsoft Windows-netværk"))
         Assert.Null(WNET.GetParent("\\NOWHERE", "Microsoft Windows-netværk"))
+        ' The button asks under the provider at the top of the selected item's branch, whatever its name.
+        IO.File.WriteAllText(NetworkFile, Join({"|Microsoft Windows Network|Provider", "Microsoft Windows Network|WORKGROUP|Domain", "WORKGROUP|\\ALPHA|Computer"}, vbLf).Replace("|", vbTab))
+        Window.Show()
+        Tree.Nodes(0).Expand()
+        Tree.Nodes(0).Nodes(0).Expand()
+        Tree.SelectedNode = Tree.Nodes(0).Nodes(0).Nodes(0)
+        Dim Shown As String = Nothing
+        Dim Look As EventHandler = Sub(s, e)
+                                       Dim Box As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(F) F.GetType.Name = "MessageBoxForm")
+                                       If Box Is Nothing Then Return
+                                       Shown = CStr(Box.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Box))
+                                       Box.Close()
+                                   End Sub
+        AddHandler Application.Idle, Look
+        Window.Controls.OfType(Of Button).Single.PerformClick()
+        RemoveHandler Application.Idle, Look
+        Assert.Equal("WORKGROUP", Shown)
     End Sub
 End Class
