@@ -140,12 +140,14 @@ Public Class WNET
                         FoundItems.Add(NR.lpRemoteName)
                     Next
                 Loop
-                Marshal.FreeHGlobal(BufPtr)
-                Res2 = CType(WNetCloseEnum(hEnum), NERR)
             Else
                 Return False
             End If
         Catch Ex As Exception
+        Finally
+            ' Runs after an exception too; BufPtr and hEnum stay IntPtr.Zero until they are opened.
+            Marshal.FreeHGlobal(BufPtr)
+            If hEnum <> IntPtr.Zero Then Res2 = CType(WNetCloseEnum(hEnum), NERR)
         End Try
         Return True
     End Function
@@ -198,7 +200,9 @@ Public Class WNET
         Root.Children.SchemaFilter.Add("Domain")
         For Each NR In Root.Children
             FoundItems.Add(DirectCast(NR, DirectoryEntry).Name)
+            DirectCast(NR, DirectoryEntry).Dispose()
         Next
+        Root.Dispose()
         Return DirectCast(FoundItems.ToArray(GetType(System.String)), String())
     End Function
 

@@ -3,6 +3,8 @@
 ' parent<TAB>remote name<TAB>class. The children of "WinNT:" are its Domain lines.
 
 Public Class DirectoryEntry
+    Implements IDisposable
+
     Friend ReadOnly Path As String
 
     Public ReadOnly Property Name As String
@@ -12,6 +14,10 @@ Public Class DirectoryEntry
         Me.Path = Path
         Name = Path
         Children = New DirectoryEntries(Me)
+    End Sub
+
+    ' It holds no handle to release.
+    Public Sub Dispose() Implements IDisposable.Dispose
     End Sub
 End Class
 
