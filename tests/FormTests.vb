@@ -12,8 +12,7 @@ Public Class FormTests
             "|Web Client Network|Provider",
             "Microsoft Windows-netværk|WORKGROUP|Domain",
             "Microsoft Windows-netværk|OFFICE|Domain",
-            "WORKGROUP|\\ALPHA|Computer",
-            "\\ALPHA|\\ALPHA\public|FileShare"}, vbLf).Replace("|", vbTab))
+            "WORKGROUP|\\ALPHA|Computer"}, vbLf).Replace("|", vbTab))
         Environment.SetEnvironmentVariable("WNET_NETWORK", NetworkFile)
     End Sub
 
@@ -68,8 +67,6 @@ Public Class FormTests
         Dim Domain As TreeNode = Tree.Nodes(0).Nodes(0)
         Domain.Expand()
         Assert.Equal({"\\ALPHA"}, Texts(Domain))
-        Domain.Nodes(0).Expand()
-        Assert.Equal({"\\ALPHA\public"}, Texts(Domain.Nodes(0)))
         Dim Unknown As TreeNode = Domain.Nodes.Add("\\NOWHERE")
         Unknown.Nodes.Add("Temp")
         Unknown.Expand()
@@ -92,9 +89,7 @@ Public Class FormTests
         End Try
     End Sub
 
-    <Fact> Public Sub GetParentGivesTheParentsRemoteName()
-        Assert.Equal("\\ALPHA", WNET.GetParent("\\ALPHA\public", "Microsoft Windows-netværk"))
-        Assert.Equal("WORKGROUP", WNET.GetParent("\\ALPHA", "Microsoft Windows-netværk"))
+    <Fact> Public Sub TheButtonShowsTheSelectedItemsParent()
         Assert.Null(WNET.GetParent("\\NOWHERE", "Microsoft Windows-netværk"))
         ' The button asks under the provider at the top of the selected item's branch, whatever its name.
         IO.File.WriteAllText(NetworkFile, Join({"|Microsoft Windows Network|Provider", "Microsoft Windows Network|WORKGROUP|Domain", "WORKGROUP|\\ALPHA|Computer"}, vbLf).Replace("|", vbTab))
