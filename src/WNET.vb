@@ -161,12 +161,9 @@ Public Class WNET
         Dim Res As NERR
         Dim NR_Result As NETRESOURCE
         Dim BufPtr As IntPtr = Marshal.AllocHGlobal(BufLen)
-        BufLen = &H4000
         Res = CType(WNetGetResourceParent(DirectCast(o, NETRESOURCE), BufPtr, BufLen), NERR)
         If Res = NERR.Success Then
-            Dim Ptr As Long = BufPtr.ToInt64
-            Dim NR_Ptr As IntPtr = New IntPtr(Ptr)
-            NR_Result = DirectCast(Marshal.PtrToStructure(NR_Ptr, GetType(NETRESOURCE)), NETRESOURCE)
+            NR_Result = DirectCast(Marshal.PtrToStructure(BufPtr, GetType(NETRESOURCE)), NETRESOURCE)
         End If
         Marshal.FreeHGlobal(BufPtr)
         Return NR_Result.lpRemoteName
