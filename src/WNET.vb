@@ -187,7 +187,7 @@ Public Class WNET
     End Function
 
     Shared Function GetServers() As String()
-        Dim NR As Object
+        Dim Entry As DirectoryEntry
         ' Domains and computers come from the WinNT provider of DirectoryServices, not from
         ' WNETOE.
         Dim Root As New DirectoryEntry("WinNT:")
@@ -195,9 +195,9 @@ Public Class WNET
         FoundItems.Clear()
         Root.Children.SchemaFilter.Add("Computer")
         Root.Children.SchemaFilter.Add("Domain")
-        For Each NR In Root.Children
-            FoundItems.Add(DirectCast(NR, DirectoryEntry).Name)
-            DirectCast(NR, DirectoryEntry).Dispose()
+        For Each Entry In Root.Children
+            FoundItems.Add(Entry.Name)
+            Entry.Dispose()
         Next
         Root.Dispose()
         Return DirectCast(FoundItems.ToArray(GetType(System.String)), String())
