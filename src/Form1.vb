@@ -103,7 +103,7 @@ Public Class Form1
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         If Not TreeView1.SelectedNode Is Nothing Then
-            ' The root of the selected item's branch is its provider, named as this system names it.
+            ' The root of the selected item's branch is its provider.
             Dim Provider As TreeNode = TreeView1.SelectedNode
             Do Until Provider.Parent Is Nothing
                 Provider = Provider.Parent

@@ -145,7 +145,6 @@ Public Class WNET
             End If
         Catch Ex As Exception
         Finally
-            ' Runs after an exception too; BufPtr and hEnum stay IntPtr.Zero until they are opened.
             Marshal.FreeHGlobal(BufPtr)
             If hEnum <> IntPtr.Zero Then Res2 = CType(WNetCloseEnum(hEnum), NERR)
         End Try
